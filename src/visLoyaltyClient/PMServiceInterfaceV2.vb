@@ -210,25 +210,25 @@ Exit_Function:
                 .AppID = Mode
                 .ClientId = clientID
                 If PointsAlreadyUsed = "--" Then PointsAlreadyUsed = "0"
-                .Item("PointsAlreadyUsed") = PointsAlreadyUsed
-                .Item("TransNo") = cinTransNo
-                .Item("CalrevelPaymentTransNumber") = voidPaymentTransNumber
-                .Item("CardNumber") = card.Num
-                .Item("CardCode") = ""
-                .Item("MembershipID") = MemberId
-                .Item("UserID") = operatorNumber
-                .Item("WorkstationID") = workstationId
-                .Item("BalanceTypeID") = memberBalanceTypeID
-                .Item("LANGIETFCODE") = languageIetfCode
+                .RequestParams("PointsAlreadyUsed") = PointsAlreadyUsed
+                .RequestParams("TransNo") = cinTransNo
+                .RequestParams("CalrevelPaymentTransNumber") = voidPaymentTransNumber
+                .RequestParams("CardNumber") = card.Num
+                .RequestParams("CardCode") = ""
+                .RequestParams("MembershipID") = MemberId
+                .RequestParams("UserID") = operatorNumber
+                .RequestParams("WorkstationID") = workstationId
+                .RequestParams("BalanceTypeID") = memberBalanceTypeID
+                .RequestParams("LANGIETFCODE") = languageIetfCode
                 ' Str always uses "." as the decimal separator and adds a leading space for
                 ' positive values, which Trim removes. A refund or void of 12.5 is sent as
                 ' "-12.5".
                 Select Case requestType
                     Case "PURCHASE"
                         paymentType = "POINTSPAYMENT"
-                        .Item("Amount") = Trim(Str(Points))
+                        .RequestParams("Amount") = Trim(Str(Points))
                     Case "REFUND", "VOID"
-                        .Item("Amount") = Trim(Str(Points * -1))
+                        .RequestParams("Amount") = Trim(Str(Points * -1))
                         paymentType = "POINTSPAYMENT"
                 End Select
 

@@ -1,0 +1,45 @@
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+Public Class PaymentConnectorTests
+    ''' <summary>
+    ''' The 2 x n InParms array the payment host passes, from NAME=VALUE pairs.
+    ''' </summary>
+    Private Shared Function InParms(ParamArray pairs() As String) As Object(,)
+        Dim parms(1, pairs.Length - 1) As Object
+        For i As Integer = 0 To pairs.Length - 1
+            parms(0, i) = Split(pairs(i), "=", 2)(0)
+            parms(1, i) = Split(pairs(i), "=", 2)(1)
+        Next
+        Return parms
+    End Function
+
+    Private Shared Function OutValues(ByVal outParms As Object(,), ByVal name As String) As List(Of String)
+        OutValues = New List(Of String)
+        For i As Integer = 0 To outParms.GetUpperBound(1)
+            If CStr(outParms(0, i)) = name Then OutValues.Add(CStr(outParms(1, i)))
+        Next
+    End Function
+
+    Private Shared Function Pay(ByVal requestType As String, ByRef outParms As Object(,), ParamArray pairs() As String) As Boolean
+        outParms = New Object(1, -1) {}
+        Return New visLoyaltyClient.PMServiceInterfaceV2().Request(requestType, InParms(pairs), outParms)
+    End Function
+
+    <Fact>
+    Public Sub PurchaseIsAcceptedWithTheConnectorsMessageId()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA", loggingLevel:=2)
+        Dim outParms As Object(,) = Nothing
+        Dim result As Boolean
+        Dim log As String = TestDatabase.CaptureLog(Sub() result = Pay("PURCHASE", outParms, "AMOUNT=1250", "MEMBER_CARDNUMBER=6001", "MEMBERSHIPID=M1", "APP_ID=POS", "CLIENT_ID=T1", "APPLICATION_TRANSACTION=77"))
+
+        Assert.True(result)
+        Assert.Equal({"00"}, OutValues(outParms, "RESPONSE_CODE"))
+        Dim answeredId As String = Regex.Match(log, "<MsgID>([^<]+)</MsgID>").Groups(1).Value
+        Assert.NotEqual("", answeredId)
+        Assert.Equal({answeredId}, OutValues(outParms, "RETURN_PAYTRANSREF"))
+        Assert.Contains("|AMOUNT=12.50|", OutValues(outParms, "PRINT_DATA").Single())
+        Assert.Single(OutValues(outParms, "TRANSACTION_DATA"))
+    End Sub
+End Class
