@@ -42,4 +42,52 @@ Public Class PaymentConnectorTests
         Assert.Contains("|AMOUNT=12.50|", OutValues(outParms, "PRINT_DATA").Single())
         Assert.Single(OutValues(outParms, "TRANSACTION_DATA"))
     End Sub
+
+    <Fact>
+    Public Sub VoidRefundIsSentAsANegativeVoid()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
+        Dim outParms As Object(,) = Nothing
+
+        Assert.True(Pay("VOIDREFUND", outParms, "AMOUNT=1250", "MEMBERSHIPID=M1", "APP_ID=POS", "CLIENT_ID=T1", "APPLICATION_TRANSACTION=77"))
+        Assert.Equal({"-12.5"}, OutValues(outParms, "Amount"))
+        Assert.Equal({"00"}, OutValues(outParms, "RESPONSE_CODE"))
+        Assert.Contains("|TRANSACTIONTYPE=VOID|", OutValues(outParms, "PRINT_DATA").Single())
+    End Sub
+
+    <Fact>
+    Public Sub UnsupportedRequestTypeReportsError5001()
+        Dim outParms As Object(,) = Nothing
+
+        Assert.False(Pay("BALANCE", outParms, "AMOUNT=1250", "APP_ID=POS"))
+        Assert.Equal({"5001"}, OutValues(outParms, "ERROR_CODE"))
+        Assert.Equal({"Request not supported by this bank system"}, OutValues(outParms, "ERROR_DESCRIPTION"))
+    End Sub
+
+    <Fact>
+    Public Sub FailedConnectorReportsSM5002AndStoresThePaymentOnlyWhenAskedTo()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "OtherLoyalty")
+        Dim outParms As Object(,) = Nothing
+        Dim pairs As String() = {"AMOUNT=1250", "MEMBER_CARDNUMBER=6001", "MEMBERSHIPID=M1", "APP_ID=POS", "CLIENT_ID=T1", "APPLICATION_TRANSACTION=77", "PAYMENT_TRANSNUMBER_VPM=PAY-1", "MAX_RETRY_ATTEMPTS=2"}
+
+        Assert.False(Pay("PURCHASE", outParms, pairs.Concat({"STORE_FAILED_POINTS_PAYMENTS=Y"}).ToArray()))
+        Assert.Equal({"SM-5002"}, OutValues(outParms, "ERROR_CODE"))
+        Dim stored = TestDatabase.Rows("SELECT FailedPointsPayment_lgnNumber, FailedPointsPayment_strMembershipId, FailedPointsPayment_strCardNumber, FailedPointsPayment_strVpmNumber, FailedPointsPayment_strAppId FROM tblLoyaltyFailedPointsPayment")
+        Assert.Equal({"77", "M1", "6001", "PAY-1", "POS"}, stored.Single().Select(Function(value) CStr(value)))
+
+        TestDatabase.Execute("DELETE FROM tblLoyaltyFailedPointsPayment")
+        Assert.False(Pay("PURCHASE", outParms, pairs))
+        Assert.Empty(TestDatabase.Rows("SELECT * FROM tblLoyaltyFailedPointsPayment"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseWithoutAmountReportsTheErrorHandlersCode()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
+        Dim outParms As Object(,) = Nothing
+
+        Assert.False(Pay("PURCHASE", outParms, "MEMBERSHIPID=M1", "APP_ID=POS", "CLIENT_ID=T1", "APPLICATION_TRANSACTION=77"))
+        Assert.Equal({"SM-VBError"}, OutValues(outParms, "ERROR_CODE"))
+    End Sub
 End Class

@@ -40,8 +40,8 @@ Namespace Global.visLoyaltyClient
 
         ''' <summary>
         ''' COM entry point. InParms and OutParms are 2-D arrays of name/value pairs. Returns True
-        ''' only when Process returns True, and only then is OutParms replaced with the collected
-        ''' output.
+        ''' only when Process returns True. OutParms is replaced with the collected output either way,
+        ''' and for an unsupported request type.
         ''' </summary>
         Public Function Request(ByVal RequestType As String, ByVal InParms(,) As Object, ByRef OutParms(,) As Object) As Boolean
             On Error GoTo HandleError
@@ -81,12 +81,9 @@ Namespace Global.visLoyaltyClient
             End If
             Select Case RequestType
                 Case "PURCHASE", "REFUND", "VOID"
-                    If Not Process(sInParms, sOutParms, RequestType) Then
-                        Exit Function
-                    End If
+                    Request = Process(sInParms, sOutParms, RequestType)
                 Case Else
                     Helpers.AddErrorToArray(sOutParms, "5001", ".Request", "Request not supported by this bank system", Nothing)
-                    Exit Function
             End Select
 
             ReDim OutParms(sOutParms.GetLength(0) - 1, sOutParms.GetLength(1) - 1)
@@ -96,8 +93,6 @@ Namespace Global.visLoyaltyClient
                     OutParms(i, j) = If(String.IsNullOrEmpty(sOutParms(i, j)), Nothing, sOutParms(i, j))
                 Next
             Next
-
-            Request = True
 
             Exit Function
 ' Records the error in the output and returns False.
