@@ -482,9 +482,7 @@ ExitLine:
                 End If
             End If
 
-            ' Exact-case comparison, unlike the UCase checks elsewhere, so only the literal
-            ' upper-case type reaches this block.
-            If RequestType = "RTNBASEDATA" Then
+            If UCase(RequestType) = "RTNBASEDATA" Then
 
                 Dim oParam As Param = Nothing
 
@@ -1702,7 +1700,7 @@ ErrHandler:
                     CStr(.ResultsValueNoNull("LMC_strServiceSettings3"))
 
                 ' Place the compression flag into the settings if compression is switched on.
-                If mbXmlCompression And msCNNSettings.IndexOf("XMLCOMPRESSION") <= 0 Then
+                If mbXmlCompression And msCNNSettings.IndexOf("XMLCOMPRESSION") < 0 Then
                     msCNNSettings &= "XMLCOMPRESSION=Y|"
                 End If
 
@@ -1759,7 +1757,7 @@ ErrHandler:
             Next
 
 
-            If mbXmlCompression And msCNNSettings.IndexOf("XMLCOMPRESSION") <= 0 Then
+            If mbXmlCompression And msCNNSettings.IndexOf("XMLCOMPRESSION") < 0 Then
                 msCNNSettings &= "XMLCOMPRESSION=Y|"
             End If
 

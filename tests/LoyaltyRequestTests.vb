@@ -1,0 +1,147 @@
+Imports Calrevel.Loyalty.Client
+Imports Xunit
+
+Public Class LoyaltyRequestTests
+    Private Shared Function NewRequest() As LoyaltyRequest
+        Return New LoyaltyRequest With {.AppID = "POS", .ClientId = "T1"}
+    End Function
+
+    Private Shared Function Response(ByVal request As LoyaltyRequest, ByVal name As String) As String
+        Return CStr(request.ResponseParams.Item(name).Value)
+    End Function
+
+    <Fact>
+    Public Sub RequestCarriesTheSpecificConfigurationRowAndParsesTheAnswer()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA", cinemaId:="9999")
+        TestDatabase.AddConfig("T1", "POS", "-", "visLOYALVISTA", cinemaId:="1001", loggingLevel:=1)
+        Dim request As LoyaltyRequest = NewRequest()
+        request("CardNumber") = "6001"
+        request.RequestData.Add("Item").Params.Add("ItemCode", "C1")
+
+        Assert.Equal(0, request.Request("-", "MEMBERDETAILS"))
+        Assert.Equal("0", Response(request, "ResponseCode"))
+        Assert.NotEqual("", Response(request, "MsgID"))
+        Assert.Equal("1001", Response(request, "CinemaID"))
+        Assert.Equal("HO1", Response(request, "LoyaltyServer"))
+        Assert.Equal("1", Response(request, "LoggingLevel"))
+        Assert.Equal("6001", Response(request, "CardNumber"))
+        Assert.Equal("Item", request.ResponseData.Item(0).ItemType)
+        Assert.Equal("C1", request.ResponseData.Item(0).Params.Item("ItemCode").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ClientSettingsNeedNoDatabase()
+        TestDatabase.Reset()
+        Dim request As LoyaltyRequest = NewRequest()
+        request.ClientSettings = "LMC_strConnectorProgId=visLOYALVISTA;LMC_strCinemaID=2002"
+        Environment.SetEnvironmentVariable("CALREVEL_INI", "/nonexistent/Calrevel.ini")
+        Try
+            Assert.Equal(0, request.Request("-", "MEMBERDETAILS"))
+        Finally
+            Environment.SetEnvironmentVariable("CALREVEL_INI", IO.Path.Combine(TestDatabase.Folder, "Calrevel.ini"))
+        End Try
+        Assert.Equal("0", Response(request, "ResponseCode"))
+        Assert.Equal("2002", Response(request, "CinemaID"))
+    End Sub
+
+    <Fact>
+    Public Sub ReadCardReturnMemberIsSentAsReturnMemberWithoutCardNumber()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
+        Dim request As LoyaltyRequest = NewRequest()
+        request("CardNumber") = "6001"
+
+        Assert.Equal(0, request.Request("-", "readcardreturnmbr"))
+        Assert.Equal("RETURNMBR", Response(request, "MsgType"))
+        Assert.Equal("", Response(request, "CardNumber"))
+    End Sub
+
+    <Fact>
+    Public Sub RawXmlRequestIsSentAsGivenAndAnswersRaw()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
+        Dim request As LoyaltyRequest = NewRequest()
+        request.SkipParse = True
+        request("XMLRequest") = "<?xml version=""1.0""?><CalrevelLoyaltyMsg><MsgType>RAWTEST</MsgType><DataItem DataItemType=""MsgParamList""><Param Name=""Raw"">1</Param></DataItem></CalrevelLoyaltyMsg>"
+
+        Assert.Equal(0, request.Request("-", "xmldatarequest"))
+        Assert.Contains("<MsgType>RAWTEST</MsgType>", Response(request, "ResponseMsg"))
+        Assert.Contains("<Param Name=""Raw"">1</Param>", Response(request, "ResponseMsg"))
+        Assert.Equal(0, request.ResponseData.Count())
+
+        request("XMLRequest") = "not xml"
+        Assert.Equal(-3, request.Request("-", "xmldatarequest"))
+        Assert.Equal("Error Connecting Remote Service to Loyalty Connector.", Response(request, "ResponseDesc"))
+    End Sub
+
+    <Fact>
+    Public Sub OfflineTransactionUpdateIsStoredForLater()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
+        Dim request As LoyaltyRequest = NewRequest()
+        Assert.Equal(0, request.Request("-", "RETURNMBR"))
+        request.OffLine = True
+        request("TransNo") = "88"
+
+        Assert.Equal(0, request.Request("-", "TRANSUPD"))
+        Assert.False(request.ResponseParams.TryGetItem("MsgID", Nothing))
+        Dim stored As Object() = TestDatabase.Rows("SELECT tblOffLineLoyalty_Processed, tblOffLineLoyalty_strAppId, tblOfflineLoyalty_strClientId, tblOffLineLoyalty_strXMLMessage FROM tblLoyaltyOfflineUpdate").Single()
+        Assert.Equal({"N", "POS", "T1"}, stored.Take(3).Select(Function(value) CStr(value)))
+        Assert.Contains("<MsgType>TRANSUPD</MsgType>", CStr(stored(3)))
+        Assert.Contains("<Param Name=""TransNo"">88</Param>", CStr(stored(3)))
+    End Sub
+
+    <Fact>
+    Public Sub BufferedRequestsGoInOneCallAndTheBufferEmpties()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
+        Dim request As LoyaltyRequest = NewRequest()
+        request("First") = "1"
+        Assert.Equal(0, request.AddRequestToBuffer("-", "TRANSUPD"))
+        request.ResetParams()
+        request("Second") = "2"
+        Assert.Equal(0, request.AddRequestToBuffer("-", "TRANSUPD"))
+
+        Assert.Equal(0, request.ExecuteRequestBuffer())
+        Assert.Equal("1", Response(request, "First"))
+        Assert.Equal("2", Response(request, "Second"))
+
+        request.ResetParams()
+        request("Third") = "3"
+        Assert.Equal(0, request.AddRequestToBuffer("-", "TRANSUPD"))
+        Assert.Equal(0, request.ExecuteRequestBuffer())
+        Assert.Equal("3", Response(request, "Third"))
+        Assert.False(request.ResponseParams.TryGetItem("First", Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub MissingConfigurationIsOfflineForMemberRequestsAndAnErrorForOthers()
+        TestDatabase.Reset()
+        Dim request As LoyaltyRequest = NewRequest()
+
+        Assert.Equal(0, request.Request("-", "RETURNMBR"))
+        Assert.Equal("-5006", Response(request, "ResponseCode"))
+        Assert.Equal(-4, request.Request("-", "MEMBERDETAILS"))
+        Assert.Contains("No Loyalty Module Config data found for ClientId 'T1', AppId 'POS'", request.LastErrList)
+    End Sub
+
+    <Fact>
+    Public Sub BaseDataNotSupportedIsSuccessInAnyCase()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
+        Dim request As LoyaltyRequest = NewRequest()
+
+        Assert.Equal(0, request.Request("-", "RtnBaseData"))
+        Assert.Equal("0", Response(request, "ResponseCode"))
+    End Sub
+
+    <Fact>
+    Public Sub CompressionFlagAlreadyInTheSettingsIsNotAddedTwice()
+        Dim request As LoyaltyRequest = NewRequest()
+        request.ClientSettings = "LMC_strConnectorProgId=visLOYALVISTA;LMC_strUseXMLCompression=Y;LMC_strServiceSettings1=XMLCOMPRESSION=Y|"
+
+        Assert.Equal(0, request.Request("-", "MEMBERDETAILS"))
+        Assert.Equal("", request.LastErrList)
+    End Sub
+End Class
