@@ -1508,7 +1508,7 @@ ErrHandler:
 
         xmlElement = mxmlDoc.CreateElement("Param")
         xmlElement.SetAttribute("Name", name)
-        xmlElement.InnerText = If(mbUseXmlConversion, ParseTextToXml(CStr(value)), CStr(value))
+        xmlElement.InnerText = CStr(value)
         CreateParameter = xmlElement
 
     End Function
@@ -1911,8 +1911,8 @@ ErrHandler:
     End Function
 
     ''' <summary>
-    ''' Every ampersand in the text becomes the word and, for example Fish &amp; Chips becomes Fish
-    ''' and Chips.
+    ''' The entities are decoded first, &amp;amp; and every ampersand left becoming the word and,
+    ''' for example Fish &amp; Chips becomes Fish and Chips and a &amp;lt; b becomes a &lt; b.
     ''' </summary>
     Private Function ParseXmlToText(ByVal ParseXml As String) As String
 
@@ -1920,12 +1920,12 @@ ErrHandler:
         ParseText = ParseXml
 
 
-        ParseText = Replace(ParseText, "&", "and")
         ParseText = Replace(ParseText, "&amp;", "and")
         ParseText = Replace(ParseText, "&quot;", Chr(34))
         ParseText = Replace(ParseText, "&lt;", "<")
         ParseText = Replace(ParseText, "&gt;", ">")
         ParseText = Replace(ParseText, "&apos;", "'")
+        ParseText = Replace(ParseText, "&", "and")
         ParseXmlToText = ParseText
 
     End Function

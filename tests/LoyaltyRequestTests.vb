@@ -144,4 +144,49 @@ Public Class LoyaltyRequestTests
         Assert.Equal(0, request.Request("-", "MEMBERDETAILS"))
         Assert.Equal("", request.LastErrList)
     End Sub
+
+    <Fact>
+    Public Sub LocalCodesGoOutAsHeadOfficeCodesAndComeBackLocal()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA", loggingLevel:=2, serviceSettings:="TranslateHOCodes=Y|TranslateDBAppId=HODB|")
+        TestDatabase.Execute("INSERT INTO tblItem (Item_strItemId, Item_strMasterItemCode) VALUES (@p0, @p1)", "C1", "HO-C1")
+        TestDatabase.Execute("INSERT INTO tblFilm (Film_strCode, Film_strHOFilmCode) VALUES (@p0, @p1)", "F1", "HO-F1")
+        Dim request As LoyaltyRequest = NewRequest()
+        Dim known As DataItem = request.RequestData.Add("Item")
+        known.Params.Add("ItemGroup", "ITEM")
+        known.Params.Add("ItemCode", "C1")
+        known.Params.Add("FilmID", "F1")
+        Dim unknown As DataItem = request.RequestData.Add("Item")
+        unknown.Params.Add("ItemGroup", "ITEM")
+        unknown.Params.Add("ItemCode", "C9")
+        Dim result As Integer
+
+        Dim log As String = TestDatabase.CaptureLog(Sub() result = request.Request("-", "MEMBERDETAILS"))
+        Assert.Equal(0, result)
+        Dim sent As String = log.Substring(0, log.IndexOf("Msg Received"))
+        Assert.Contains("<Param Name=""ItemCode"">HO-C1</Param>", sent)
+        Assert.Contains("<Param Name=""FilmID"">HO-F1</Param>", sent)
+        Assert.Contains("<Param Name=""ItemCode"">C9</Param>", sent)
+        Assert.Equal("C1", request.ResponseData.Item(0).Params.Item("ItemCode").Value)
+        Assert.Equal("F1", request.ResponseData.Item(0).Params.Item("FilmID").Value)
+        Assert.Equal("C9", request.ResponseData.Item(1).Params.Item("ItemCode").Value)
+        Assert.Contains("Failed to Locate non-empty translation value for 'ITEM', Code 'C9'", request.LastErrList)
+    End Sub
+
+    <Fact>
+    Public Sub XmlConversionEscapesOnceAndDecodesEntitiesBeforeAmpersands()
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA", loggingLevel:=2, useXmlConversion:="Y")
+        Dim request As LoyaltyRequest = NewRequest()
+        request("Dish") = "Fish & Chips"
+        request("Compare") = "a < b"
+        Dim result As Integer
+
+        Dim log As String = TestDatabase.CaptureLog(Sub() result = request.Request("-", "MEMBERDETAILS"))
+        Assert.Equal(0, result)
+        Assert.Contains("<Param Name=""Dish"">Fish &amp;amp; Chips</Param>", log)
+        Assert.Contains("<Param Name=""Compare"">a &amp;lt; b</Param>", log)
+        Assert.Equal("Fish and Chips", Response(request, "Dish"))
+        Assert.Equal("a < b", Response(request, "Compare"))
+    End Sub
 End Class

@@ -6,7 +6,7 @@ Imports Xunit
 
 ''' <summary>
 ''' One SQLite database built from db/schema.sql in a temporary folder, and an INI file whose
-''' [CALREVEL] section points at it, named by CALREVEL_INI. Reset empties every table.
+''' [CALREVEL] and [HODB] sections point at it, named by CALREVEL_INI. Reset empties every table.
 ''' </summary>
 Friend Module TestDatabase
     Private mFolder As String
@@ -21,7 +21,8 @@ Friend Module TestDatabase
         If mFolder Is Nothing Then
             mFolder = Path.Combine(Path.GetTempPath(), "loyalty-tests-" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(mFolder)
-            File.WriteAllText(Path.Combine(mFolder, "Calrevel.ini"), "[CALREVEL]" & vbLf & "ConnectionString=Data Source=" & Path.Combine(mFolder, "loyalty.db") & vbLf)
+            Dim connection As String = "ConnectionString=Data Source=" & Path.Combine(mFolder, "loyalty.db") & vbLf
+            File.WriteAllText(Path.Combine(mFolder, "Calrevel.ini"), "[CALREVEL]" & vbLf & connection & "[HODB]" & vbLf & connection)
             Environment.SetEnvironmentVariable("CALREVEL_INI", Path.Combine(mFolder, "Calrevel.ini"))
             Execute(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema.sql")))
         End If
