@@ -189,4 +189,29 @@ Public Class LoyaltyRequestTests
         Assert.Equal("Fish and Chips", Response(request, "Dish"))
         Assert.Equal("a < b", Response(request, "Compare"))
     End Sub
+
+    <Fact>
+    Public Sub ParamsReplaceByNameAndSendEachValueOfAList()
+        Dim items As New DataItems
+        Dim seats As DataItem = items.Add("Seats")
+        seats.Params.Add("Row", "A")
+        seats.Params.Add("ROW", "B")
+        Assert.Equal(1, seats.Params.Count())
+        Assert.Equal("B", seats.Params.Item("row").Value)
+        Assert.Null(items.Item(1))
+
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
+        Dim request As LoyaltyRequest = NewRequest()
+        request.SkipParse = True
+        request.RequestData.Add("Seats").Params.Add("Seat", New List(Of Object) From {"A1", "A2"})
+        Assert.Equal(0, request.Request("-", "MEMBERDETAILS"))
+        Assert.Contains("<DataItem DataItemType=""Seats""><Param Name=""Seat"">A1</Param><Param Name=""Seat"">A2</Param></DataItem>", Response(request, "ResponseMsg"))
+    End Sub
+
+    <Fact>
+    Public Sub PipedEntitiesAndLoyaltyDates()
+        Assert.Equal("A<B>&""' &lt;", NewRequest().ParseXMLPipedEncodedToText("A|&lt;B|&gt;|&amp;|&quot;|&apos; &lt;"))
+        Assert.Equal("20261216150405", LoyaltyRequest.FormatLoyaltyDate(New Date(2026, 12, 16, 15, 4, 5)))
+    End Sub
 End Class

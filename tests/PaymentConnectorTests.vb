@@ -1,4 +1,5 @@
 Imports System.Text.RegularExpressions
+Imports Calrevel.Loyalty.Client.PaymentConnector
 Imports Xunit
 
 Public Class PaymentConnectorTests
@@ -89,5 +90,24 @@ Public Class PaymentConnectorTests
 
         Assert.False(Pay("PURCHASE", outParms, "MEMBERSHIPID=M1", "APP_ID=POS", "CLIENT_ID=T1", "APPLICATION_TRANSACTION=77"))
         Assert.Equal({"SM-VBError"}, OutValues(outParms, "ERROR_CODE"))
+    End Sub
+
+    <Fact>
+    Public Sub ParameterArrayAndConfigurationRules()
+        Dim parms As String(,) = {{"AMOUNT", "amount", "MAX_RETRY_ATTEMPTS", "STORE_FAILED_POINTS_PAYMENTS"}, {"1", "2", "abc", "y"}}
+        Assert.Equal("1", Helpers.ParamArrayGetValue(parms, "Amount"))
+        Assert.Equal("--", Helpers.ParamArrayGetValue(parms, "CARD_NO"))
+
+        Helpers.AddErrorToArray(parms, "E1", "Source", "Description", "Base")
+        Assert.Equal({"ERROR_CODE", "ERROR_DESCRIPTION", "ERROR_SOURCE", "ERROR_DESCRIPTION_BASE"}, Enumerable.Range(4, 4).Select(Function(i) parms(0, i)))
+        Assert.Equal({"E1", "Description", "Source", "Base"}, Enumerable.Range(4, 4).Select(Function(i) parms(1, i)))
+        Assert.Equal("AMOUNT", parms(0, 0))
+
+        Dim config As New Configuration(parms)
+        Assert.Equal(1, config.MaxRetryAttempts)
+        Assert.True(config.StoreFailedPointsPayments)
+        config = New Configuration({{"STORE_FAILED_POINTS_PAYMENTS"}, {"Yes"}})
+        Assert.Equal(1, config.MaxRetryAttempts)
+        Assert.False(config.StoreFailedPointsPayments)
     End Sub
 End Class
