@@ -35,11 +35,12 @@ Public Class LoyaltyRequestTests
         TestDatabase.Reset()
         Dim request As LoyaltyRequest = NewRequest()
         request.ClientSettings = "LMC_strConnectorProgId=visLOYALVISTA;LMC_strCinemaID=2002"
+        Dim iniFile As String = Environment.GetEnvironmentVariable("CALREVEL_INI")
         Environment.SetEnvironmentVariable("CALREVEL_INI", "/nonexistent/Calrevel.ini")
         Try
             Assert.Equal(0, request.Request("-", "MEMBERDETAILS"))
         Finally
-            Environment.SetEnvironmentVariable("CALREVEL_INI", IO.Path.Combine(TestDatabase.Folder, "Calrevel.ini"))
+            Environment.SetEnvironmentVariable("CALREVEL_INI", iniFile)
         End Try
         Assert.Equal("0", Response(request, "ResponseCode"))
         Assert.Equal("2002", Response(request, "CinemaID"))

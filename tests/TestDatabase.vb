@@ -11,12 +11,6 @@ Imports Xunit
 Friend Module TestDatabase
     Private mFolder As String
 
-    Friend ReadOnly Property Folder As String
-        Get
-            Return mFolder
-        End Get
-    End Property
-
     Friend Sub Reset()
         If mFolder Is Nothing Then
             mFolder = Path.Combine(Path.GetTempPath(), "loyalty-tests-" & Guid.NewGuid().ToString("N"))
