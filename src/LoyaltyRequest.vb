@@ -156,8 +156,8 @@ Public Class LoyaltyRequest
 
     Public ReadOnly Property ResponseParams() As Params
         Get
-            ' Returns Nothing until Request or ExecuteRequestBuffer has run at least once on this
-            ' instance.
+            ' Returns Nothing until Request, AddRequestToBuffer or ExecuteRequestBuffer has run at
+            ' least once on this instance.
             ResponseParams = If(mResponseParams Is Nothing, Nothing, mResponseParams.Item(0).Params)
         End Get
     End Property
@@ -515,6 +515,7 @@ ExitLine:
             Exit Function
         Catch ex As Exception
             ErrorMgr("Unexpected exception occurred in Request", ex)
+            Request = RET_STATUS.ERR_UNEXPECTED
         End Try
     End Function
 
@@ -551,6 +552,10 @@ ExitLine:
     Public Function AddRequestToBuffer(ByVal cardType As String, ByVal requestType As String) As Integer
 
         msCardType = cardType
+        If mResponseParams Is Nothing Then
+            mResponseParams = New DataItems
+            mResponseParams.Add("ResponseParams")
+        End If
 
         'Initialise Related components
         If msClientSettings = "" Then
@@ -1171,7 +1176,7 @@ ExitPoint:
         TranslateHOCodes = True
 
 ExitLine:
-        If Not DBEngine Is Nothing Then DBEngine = Nothing
+        If Not DBEngine Is Nothing Then DBEngine.Dispose() : DBEngine = Nothing
         Exit Function
 ErrHandler:
         ErrorMgr(Err.Number, Err.Description, "TranslateHOCodes")

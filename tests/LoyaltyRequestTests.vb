@@ -95,6 +95,11 @@ Public Class LoyaltyRequestTests
 
     <Fact>
     Public Sub BufferedRequestsGoInOneCallAndTheBufferEmpties()
+        Dim unconnected As LoyaltyRequest = NewRequest()
+        unconnected.ConnectString = "Data Source=/nonexistent/loyalty.db"
+        Assert.Equal(-1, unconnected.AddRequestToBuffer("-", "TRANSUPD"))
+        Assert.Equal("Error Initialising Calrevel DB Engine Component", Response(unconnected, "ResponseDesc"))
+
         TestDatabase.Reset()
         TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
         Dim request As LoyaltyRequest = NewRequest()

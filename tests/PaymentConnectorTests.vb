@@ -70,12 +70,12 @@ Public Class PaymentConnectorTests
         TestDatabase.Reset()
         TestDatabase.AddConfig("-", "-", "-", "OtherLoyalty")
         Dim outParms As Object(,) = Nothing
-        Dim pairs As String() = {"AMOUNT=1250", "MEMBER_CARDNUMBER=6001", "MEMBERSHIPID=M1", "APP_ID=POS", "CLIENT_ID=T1", "APPLICATION_TRANSACTION=77", "PAYMENT_TRANSNUMBER_VPM=PAY-1", "MAX_RETRY_ATTEMPTS=2"}
+        Dim pairs As String() = {"AMOUNT=1250", "MEMBER_CARDNUMBER=6001", "MEMBERSHIPID={M1}", "APP_ID=POS", "CLIENT_ID=T1", "APPLICATION_TRANSACTION=77", "PAYMENT_TRANSNUMBER_VPM=PAY-1", "MAX_RETRY_ATTEMPTS=2"}
 
         Assert.False(Pay("PURCHASE", outParms, pairs.Concat({"STORE_FAILED_POINTS_PAYMENTS=Y"}).ToArray()))
         Assert.Equal({"SM-5002"}, OutValues(outParms, "ERROR_CODE"))
         Dim stored = TestDatabase.Rows("SELECT FailedPointsPayment_lgnNumber, FailedPointsPayment_strMembershipId, FailedPointsPayment_strCardNumber, FailedPointsPayment_strVpmNumber, FailedPointsPayment_strAppId FROM tblLoyaltyFailedPointsPayment")
-        Assert.Equal({"77", "M1", "6001", "PAY-1", "POS"}, stored.Single().Select(Function(value) CStr(value)))
+        Assert.Equal({"77", "{M1}", "6001", "PAY-1", "POS"}, stored.Single().Select(Function(value) CStr(value)))
 
         TestDatabase.Execute("DELETE FROM tblLoyaltyFailedPointsPayment")
         Assert.False(Pay("PURCHASE", outParms, pairs))

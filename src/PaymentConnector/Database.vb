@@ -73,7 +73,7 @@ Namespace PaymentConnector
             sb.AppendLine(String.Join(", ", queryFields))
             sb.AppendLine(")")
             sb.AppendLine("VALUES (")
-            sb.AppendFormat(String.Join(", ", queryValues))
+            sb.Append(String.Join(", ", queryValues))
             sb.AppendLine(")")
             Dim insertSql As String = sb.ToString
             Return insertSql
