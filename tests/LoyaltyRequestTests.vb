@@ -133,13 +133,22 @@ Public Class LoyaltyRequestTests
     End Sub
 
     <Fact>
-    Public Sub BaseDataNotSupportedIsSuccessInAnyCase()
+    Public Sub BaseDataNotSupportedIsSuccessInAnyCaseAndAnEmptyCodeIsUnexpected()
         TestDatabase.Reset()
         TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA")
         Dim request As LoyaltyRequest = NewRequest()
 
         Assert.Equal(0, request.Request("-", "RtnBaseData"))
         Assert.Equal("0", Response(request, "ResponseCode"))
+
+        ' An empty ResponseCode (the stand-in echoes the request's) is Nothing after the XML
+        ' conversion, and the failure that follows is not reported as success.
+        TestDatabase.Reset()
+        TestDatabase.AddConfig("-", "-", "-", "visLOYALVISTA", useXmlConversion:="Y")
+        request = NewRequest()
+        request("ResponseCode") = ""
+        Assert.Equal(-2, request.Request("-", "RTNBASEDATA"))
+        Assert.Contains("Unexpected exception occurred in Request", request.LastErrList)
     End Sub
 
     <Fact>
