@@ -308,7 +308,7 @@ ExitLine:
                         ' every other type gets the negative RET_STATUS value instead. The same
                         ' split is repeated at each failure point below.
                         If UCase(RequestType) = "TRANSUPD" Or UCase(RequestType) = "RETURNMBR" Or UCase(RequestType) = "REFUNDRECOGNITION" Then ' TBA
-                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(-5006))
+                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(Constants.ResponseCodes.LoyaltySystemOffline))
                             Request = RET_STATUS.RET_OK 'we return ok to POS system
                             Exit Function
                         End If
@@ -323,7 +323,7 @@ ExitLine:
                 If Not LoadSettings() Then
                     mResponseParams.Item(0).Params.Add("ResponseDesc", "Error Loading Loyalty Settings")
                     If UCase(RequestType) = "TRANSUPD" Or UCase(RequestType) = "RETURNMBR" Or UCase(RequestType) = "REFUNDRECOGNITION" Then ' TBA
-                        mResponseParams.Item(0).Params.Add("ResponseCode", CStr(-5006))
+                        mResponseParams.Item(0).Params.Add("ResponseCode", CStr(Constants.ResponseCodes.LoyaltySystemOffline))
                         Request = RET_STATUS.RET_OK 'we return ok to POS system
                         Exit Function
                     End If
@@ -334,7 +334,7 @@ ExitLine:
                 If Not InitCNN() Then
                     mResponseParams.Item(0).Params.Add("ResponseDesc", "Error Initialising Loyalty Connector Component")
                     If UCase(RequestType) = "TRANSUPD" Or UCase(RequestType) = "RETURNMBR" Or UCase(RequestType) = "REFUNDRECOGNITION" Then ' TBA
-                        mResponseParams.Item(0).Params.Add("ResponseCode", CStr(-5006))
+                        mResponseParams.Item(0).Params.Add("ResponseCode", CStr(Constants.ResponseCodes.LoyaltySystemOffline))
                         Request = RET_STATUS.RET_OK 'we return ok to POS system
                         Exit Function
                     End If
@@ -410,7 +410,7 @@ ExitLine:
                 Select Case UCase(RequestType)
                     Case "TRANSUPD", "RETURNMBR", "REFUNDRECOGNITION"
                         If Not mbOffLine Then
-                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(-5006))
+                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(Constants.ResponseCodes.LoyaltySystemOffline))
                             Request = RET_STATUS.RET_OK
                             Exit Function
                         End If
@@ -418,10 +418,10 @@ ExitLine:
                     ' RTNBASEDATA is reported as -5006 with RET_OK only when the connector type
                     ' lacks RequiresInitializationAttribute; with that attribute the failure comes
                     ' back as ERR_UNEXPECTED.
-                    Case "RTNBASEDATA"
+                    Case Constants.RequestTypes.ReturnBaseData
                         If Not bLinkInit AndAlso Not mbOffLine Then
                             'interop process serial calls between POS & loyalty module
-                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(-5006))
+                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(Constants.ResponseCodes.LoyaltySystemOffline))
                             Request = RET_STATUS.RET_OK
                             Exit Function
                         End If
@@ -443,7 +443,7 @@ ExitLine:
                 Select Case UCase(RequestType)
                     Case "TRANSUPD", "RETURNMBR", "REFUNDRECOGNITION"
                         If Not mbOffLine Then
-                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(-5006))
+                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(Constants.ResponseCodes.LoyaltySystemOffline))
                             Request = RET_STATUS.RET_OK
                             Exit Function
                         End If
@@ -458,7 +458,7 @@ ExitLine:
                 If Not TranslateHOCodes(Nothing, sResponse, RequestResponseDirection.DirResponse) Then
                     Select Case UCase(RequestType)
                         Case "TRANSUPD", "RETURNMBR", "REFUNDRECOGNITION" ' TBA
-                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(-5006))
+                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(Constants.ResponseCodes.LoyaltySystemOffline))
                             Request = RET_STATUS.RET_OK 'we return ok to POS system
                             Exit Function
                     End Select
@@ -472,7 +472,7 @@ ExitLine:
                     mResponseParams.Item(0).Params.Add("ResponseDesc", "Error Parsing Loyalty Response Message.")
                     Select Case UCase(RequestType)
                         Case "TRANSUPD", "RETURNMBR", "REFUNDRECOGNITION" 'TBA
-                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(-5006))
+                            mResponseParams.Item(0).Params.Add("ResponseCode", CStr(Constants.ResponseCodes.LoyaltySystemOffline))
                             Request = RET_STATUS.RET_OK 'we return ok to POS system
                             Exit Function
                     End Select
@@ -482,11 +482,11 @@ ExitLine:
                 End If
             End If
 
-            If UCase(RequestType) = "RTNBASEDATA" Then
+            If UCase(RequestType) = Constants.RequestTypes.ReturnBaseData Then
 
                 Dim oParam As Param = Nothing
 
-                If mResponseParams.Item(0).Params.TryGetItem("RESPONSECODE", oParam) AndAlso
+                If mResponseParams.Item(0).Params.TryGetItem(Constants.ResponseFields.ResponseCode, oParam) AndAlso
                    Not oParam Is Nothing Then
 
                     Dim iRespCode As Int32
@@ -494,10 +494,10 @@ ExitLine:
                     ' A response code of -1 is turned into 0 for connectors without
                     ' RequiresInitializationAttribute, so the POS sees that base-data reply as a
                     ' success; connectors with the attribute keep the -1.
-                    If Int32.TryParse(oParam.Value.ToString, iRespCode) AndAlso iRespCode = -1 Then
+                    If Int32.TryParse(oParam.Value.ToString, iRespCode) AndAlso iRespCode = Constants.ResponseCodes.RequestNotSupported Then
 
                         If Not bLinkInit Then
-                            oParam.Value = CShort(0)
+                            oParam.Value = Constants.ResponseCodes.Success
                         End If
                     End If
                 End If
@@ -715,14 +715,14 @@ ExitLine:
         On Error Resume Next
 
         msLastErrList = msLastErrList & "Error In: " & ErrSource & " " & ErrNum & " " & ErrMsg & "; "
-        Config.LogMessage("visPOSLoyaltyMgr", ErrMsg, Nothing)
+        Config.LogMessage(APP_LOG_NAME, ErrMsg, Nothing)
 
     End Sub
 
     Private Sub ErrorMgr(ByVal message As String, ByVal ex As Exception)
 
         msLastErrList = msLastErrList & "Error In: " & message & " " & ex.Message & ex.StackTrace & "; "
-        Config.LogMessage("visPOSLoyaltyMgr", message & " " & ex.Message & ex.StackTrace, Nothing)
+        Config.LogMessage(APP_LOG_NAME, message & " " & ex.Message & ex.StackTrace, Nothing)
 
     End Sub
 
@@ -741,7 +741,7 @@ ExitLine:
         If msgContent <> "" Then
             strLogStr = strLogStr & vbCrLf & "Msg Content Follows: " & vbCrLf & msgContent
         End If
-        Config.LogMessage("visPOSLoyaltyMgr", strLogStr, Nothing)
+        Config.LogMessage(APP_LOG_NAME, strLogStr, Nothing)
     End Sub
 
     ''' <summary>

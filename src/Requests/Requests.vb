@@ -78,13 +78,13 @@ Namespace Requests
             Dim responseParam As Param = Nothing
             ' A missing RESPONSECODE leaves -1, which BaseResponse.Success reports as failure.
             Dim code As Int32 = -1
-            If response.ResponseParams.TryGetItem("RESPONSECODE", responseParam) Then
+            If response.ResponseParams.TryGetItem(Constants.ResponseFields.ResponseCode, responseParam) Then
                 code = Convert.ToInt32(responseParam.Value)
             End If
 
             ' Stays empty rather than Nothing when RESPONSEDESC is absent.
             Dim message As String = String.Empty
-            If response.ResponseParams.TryGetItem("RESPONSEDESC", responseParam) Then
+            If response.ResponseParams.TryGetItem(Constants.ResponseFields.ResponseDescription, responseParam) Then
                 message = Convert.ToString(responseParam.Value)
             End If
 
