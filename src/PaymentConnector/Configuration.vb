@@ -43,10 +43,10 @@ Namespace PaymentConnector
         Private Sub ParseSettings(parameters As String(,))
             ' A missing setting (the lookup then gives "--") or a non-numeric one falls back to 1
             ' attempt. An explicit "0" parses and stays 0.
-            If Not Integer.TryParse(ParamArrayGetValue(parameters, "MAX_RETRY_ATTEMPTS"), _maxRetryAttempts) Then _maxRetryAttempts = 1
+            If Not Integer.TryParse(ParamArrayGetValue(parameters, INPARM_MAX_RETRY_ATTEMPTS), _maxRetryAttempts) Then _maxRetryAttempts = 1
             ' Only "Y", in any case, enables storing. "Yes", a blank or a missing setting leave it
             ' off.
-            _storeFailedPointsPayments = String.Compare(ParamArrayGetValue(parameters, "STORE_FAILED_POINTS_PAYMENTS"), "Y", True, CultureInfo.InvariantCulture) = 0
+            _storeFailedPointsPayments = String.Compare(ParamArrayGetValue(parameters, INPARM_STORE_FAILED_POINTS_PAYMENT), "Y", True, CultureInfo.InvariantCulture) = 0
         End Sub
 #End Region
 

@@ -23,24 +23,24 @@ Namespace PaymentConnector
             Try
                 ' "mm" after "yyyy" is the month and "nn" the minutes, giving a 14-digit stamp
                 ' with no separators.
-                sHistory = "|DATETIME=" & VB6.Format(Now, "yyyymmddhhnnss") & "|"
-                sHistory = sHistory & "LOYALTYMSGID=" & MsgID & "|"
-                sHistory = sHistory & "MEMBERID=" & MemberID & "|"
-                sHistory = sHistory & "TRANSACTIONNO=" & TxnNo & "|"
-                sHistory = sHistory & "USERID=" & UserId & "|"
-                sHistory = sHistory & "WORKSTATION=" & Workstation & "|"
-                sHistory = sHistory & "CARDNO=" & cardNumber & "|"
-                sHistory = sHistory & "AMOUNT=" & Amount & "|"
-                sHistory = sHistory & "TRANSACTIONTYPE=" & requestType & "|"
-                sHistory = sHistory & "RESPONSECODE=" & ResponseCode & "|"
-                sHistory = sHistory & "RESPONSEDESC=" & ResponseDesc & "|"
+                sHistory = "|" & HISTORY_DATETIME & "=" & VB6.Format(Now, "yyyymmddhhnnss") & "|"
+                sHistory = sHistory & HISTORY_MSGID & "=" & MsgID & "|"
+                sHistory = sHistory & HISTORY_MEMBERID & "=" & MemberID & "|"
+                sHistory = sHistory & HISTORY_TXNNO & "=" & TxnNo & "|"
+                sHistory = sHistory & HISTORY_USERID & "=" & UserId & "|"
+                sHistory = sHistory & HISTORY_WORKSTATION & "=" & Workstation & "|"
+                sHistory = sHistory & HISTORY_CARDNO & "=" & cardNumber & "|"
+                sHistory = sHistory & HISTORY_AMOUNT & "=" & Amount & "|"
+                sHistory = sHistory & HISTORY_TRANSACTIONTYPE & "=" & requestType & "|"
+                sHistory = sHistory & HISTORY_RESPONSECODE & "=" & ResponseCode & "|"
+                sHistory = sHistory & HISTORY_RESPONSEDESC & "=" & ResponseDesc & "|"
 
             Catch
                 ' Doesn't matter if there was a eror while adding the history
             Finally
                 ' Runs even when building the record failed, so an entry is always added, possibly
                 ' partial or empty.
-                AddToOutputArray(OutputParameters, "TRANSACTION_DATA", sHistory)
+                AddToOutputArray(OutputParameters, OUTPARM_HISTORY_DATA, sHistory)
             End Try
         End Sub
 
@@ -63,7 +63,7 @@ Namespace PaymentConnector
             If Err.Number <> 0 Then Exit Function
 
             On Error GoTo Err_Catch
-            GetTraceInfo = "PMServiceInterfaceV2.Request :  - " & LogType & vbNewLine
+            GetTraceInfo = MODULE_NAME & ".Request :  - " & LogType & vbNewLine
             For LoopVal = LBound(InParms, 2) To UBound(InParms, 2)
                 Select Case UCase(Trim(InParms(0, LoopVal)))
                     Case INPARM_CARD_NO, INPARM_CARD_CVC, INPARM_CARD_TRACK2
@@ -77,7 +77,7 @@ Namespace PaymentConnector
 
 Err_Catch:
             ' Re-raises with the same number and prefixes this function to the source.
-            Err.Raise(Err.Number, "PMServiceInterfaceV2.GetTraceInfo/" & Err.Source, Err.Description)
+            Err.Raise(Err.Number, MODULE_NAME & ".GetTraceInfo/" & Err.Source, Err.Description)
         End Function
 
         ''' <summary>
@@ -89,7 +89,7 @@ Err_Catch:
 
             Dim iLoopVal As Integer
             Dim sReturnValue As String
-            sReturnValue = "--"
+            sReturnValue = PA_NO_VALUE
 
             Try
                 If Not IsNothing(vaParamArray) Then
@@ -184,14 +184,14 @@ Err_Catch:
                     ReDim Preserve OutputParameters(1, iIndex + expectedCount)
                 End If
 
-                OutputParameters(0, iIndex) = "ERROR_CODE"
+                OutputParameters(0, iIndex) = OUTPARM_ERROR_CODE
                 OutputParameters(1, iIndex) = ErrorCode
-                OutputParameters(0, iIndex + 2) = "ERROR_SOURCE"
+                OutputParameters(0, iIndex + 2) = OUTPARM_ERROR_SOURCE
                 OutputParameters(1, iIndex + 2) = ErrorSource
-                OutputParameters(0, iIndex + 1) = "ERROR_DESCRIPTION"
+                OutputParameters(0, iIndex + 1) = OUTPARM_ERROR_DESCRIPTION
                 OutputParameters(1, iIndex + 1) = ErrorDescription
                 If Not String.IsNullOrEmpty(errorDescription_Base) Then
-                    OutputParameters(0, iIndex + 3) = "ERROR_DESCRIPTION_BASE"
+                    OutputParameters(0, iIndex + 3) = OUTPARM_ERROR_DESCRIPTION_BASE
                     OutputParameters(1, iIndex + 3) = errorDescription_Base
                 End If
             Catch

@@ -1,12 +1,11 @@
 Namespace PaymentConnector
     ''' <summary>
-    ''' Names used in the parameter arrays exchanged with payment connectors. Several helpers spell
-    ''' the same strings as literals, so a value changed here must also be changed there.
+    ''' Names used in the parameter arrays exchanged with payment connectors.
     ''' </summary>
     Module PaymentConstants
 
         ' Module
-        Friend Const MODULE_Renamed As String = "PMServiceInterfaceV2"
+        Friend Const MODULE_NAME As String = "PMServiceInterfaceV2"
 
         ' Error Cases which could not be mapped to PayTech Case IDs
         Friend Const LOYALTYSYSTEMOFFLINE As String = "-5006"
@@ -40,9 +39,6 @@ Namespace PaymentConnector
         Friend Const INPARM_MEMBERCARDNUMBER As String = "MEMBER_CARDNUMBER"
         Friend Const INPARM_LANGIETFCODE As String = "LANGIETFCODE"
 
-        ''' <summary>
-        ''' Configuration looks up these two names as literals.
-        ''' </summary>
         Friend Const INPARM_MAX_RETRY_ATTEMPTS As String = "MAX_RETRY_ATTEMPTS"
         Friend Const INPARM_STORE_FAILED_POINTS_PAYMENT As String = "STORE_FAILED_POINTS_PAYMENTS"
 
@@ -51,16 +47,9 @@ Namespace PaymentConnector
         Friend Const OUTPARM_RESPONSE_TEXT As String = "RESPONSE_TEXT"
         Friend Const OUTPARM_RESPONSE_TEXT_BASE As String = "RESPONSE_TEXT_BASE"
         Friend Const OUTPARM_PRINT_DATA As String = "PRINT_DATA"
-        ''' <summary>
-        ''' AppendPaymentHistory writes "TRANSACTION_DATA" directly rather than through this
-        ''' constant.
-        ''' </summary>
         Friend Const OUTPARM_HISTORY_DATA As String = "TRANSACTION_DATA"
         Friend Const OUTPARM_PAYTRANSREF As String = "RETURN_PAYTRANSREF"
         Friend Const OUTPARM_CONNECTOR_SIGNATURE As String = "CONNECTOR_SIGNATURE"
-        ''' <summary>
-        ''' AddErrorToArray writes these error names as literals.
-        ''' </summary>
         Friend Const OUTPARM_ERROR_CODE As String = "ERROR_CODE"
         Friend Const OUTPARM_ERROR_DESCRIPTION As String = "ERROR_DESCRIPTION"
         Friend Const OUTPARM_ERROR_DESCRIPTION_BASE As String = "ERROR_DESCRIPTION_BASE"
@@ -115,7 +104,7 @@ Namespace PaymentConnector
 
 
         ''' <summary>
-        ''' Same "--" that ParamArrayGetValue returns for a missing name.
+        ''' What ParamArrayGetValue returns for a missing name.
         ''' </summary>
         Friend Const PA_NO_VALUE As String = "--"
         ''' <summary>

@@ -76,14 +76,14 @@ Namespace Global.visLoyaltyClient
             Helpers.AddToOutputArray(sOutParms, "TRACEINFO_1", sFuncName)
 
             ' Any type containing VOID, for example "VOIDREFUND", is handled as a plain VOID.
-            If InStr(1, RequestType, "VOID", CompareMethod.Text) Then
-                RequestType = "VOID"
+            If InStr(1, RequestType, REQTYP_VOID, CompareMethod.Text) Then
+                RequestType = REQTYP_VOID
             End If
             Select Case RequestType
-                Case "PURCHASE", "REFUND", "VOID"
+                Case REQTYP_PURCHASE, REQTYP_REFUND, REQTYP_VOID
                     Request = Process(sInParms, sOutParms, RequestType)
                 Case Else
-                    Helpers.AddErrorToArray(sOutParms, "5001", ".Request", "Request not supported by this bank system", Nothing)
+                    Helpers.AddErrorToArray(sOutParms, ERR_UNKNOWN_REQTYP_CODE, ".Request", ERR_UNKNOWN_REQTYP_DESC, Nothing)
             End Select
 
             ReDim OutParms(sOutParms.GetLength(0) - 1, sOutParms.GetLength(1) - 1)
@@ -97,7 +97,7 @@ Namespace Global.visLoyaltyClient
             Exit Function
 ' Records the error in the output and returns False.
 HandleError:
-            Call Helpers.AddErrorToArray(sOutParms, "SM-VBError", ".Request/" & Err.Source, CStr(Err.Number) & Err.Description, Nothing)
+            Call Helpers.AddErrorToArray(sOutParms, ERR_INTERNAL_ERROR_CODE, ".Request/" & Err.Source, CStr(Err.Number) & Err.Description, Nothing)
             Resume Exit_Function
 Exit_Function:
         End Function
@@ -153,58 +153,58 @@ Exit_Function:
             Config = New Configuration(InParms)
 
             ' get input parameters
-            Amount = Helpers.ParamArrayGetValue(InParms, "AMOUNT")
+            Amount = Helpers.ParamArrayGetValue(InParms, INPARM_AMOUNT)
             ' AMOUNT arrives in hundredths, while Points is in whole units.
             Points = CCurFromLng(Amount)
-            MemberId = Helpers.ParamArrayGetValue(InParms, "MEMBER_CARDNUMBER")
+            MemberId = Helpers.ParamArrayGetValue(InParms, INPARM_MEMBERCARDNUMBER)
             If MemberId = "" Then
-                MemberId = Helpers.ParamArrayGetValue(InParms, "CARD_NO")
+                MemberId = Helpers.ParamArrayGetValue(InParms, INPARM_CARD_NO)
             End If
             Dim card As CardData
             With card
                 ' Copies the card number before MemberId is reused for MEMBERSHIPID below.
                 ' Reordering these steps would send the membership id as CardNumber.
                 .Num = MemberId
-                .ExpISO = Helpers.ParamArrayGetValue(InParms, "CARD_EXPIRY")
-                .Type = Helpers.ParamArrayGetValue(InParms, "CARD_TYPE")
+                .ExpISO = Helpers.ParamArrayGetValue(InParms, INPARM_CARD_EXPIRY)
+                .Type = Helpers.ParamArrayGetValue(InParms, INPARM_CARD_TYPE)
                 .Cat = Helpers.ParamArrayGetValue(InParms, "CARD_CATEGORY")
-                .ValidFromISO = Helpers.ParamArrayGetValue(InParms, "CARD_VALID_FROM")
-                .IssueNo = Helpers.ParamArrayGetValue(InParms, "CARD_ISSUE_NO")
-                .Track2 = Helpers.ParamArrayGetValue(InParms, "CARD_TRACK2LRC")
-                .CVC = Helpers.ParamArrayGetValue(InParms, "CARD_CVC")
+                .ValidFromISO = Helpers.ParamArrayGetValue(InParms, INPARM_CARD_VALID_FROM)
+                .IssueNo = Helpers.ParamArrayGetValue(InParms, INPARM_CARD_ISSUE_NO)
+                .Track2 = Helpers.ParamArrayGetValue(InParms, INPARM_CARD_TRACK2LRC)
+                .CVC = Helpers.ParamArrayGetValue(InParms, INPARM_CARD_CVC)
                 ' Mid is 1-based. The year comes from characters 3-4 and the month from 5-6. A
                 ' shorter string gives empty or partial parts.
                 .ExpMonth = Mid(.ExpISO, 5, 2)
                 .ExpYear = Mid(.ExpISO, 3, 2)
             End With
-            Dim PointsAlreadyUsed As String = Helpers.ParamArrayGetValue(InParms, "POINTSALREADYUSED")
+            Dim PointsAlreadyUsed As String = Helpers.ParamArrayGetValue(InParms, INPARM_POINTSUSED)
 
-            MemberId = Helpers.ParamArrayGetValue(InParms, "MEMBERSHIPID")
+            MemberId = Helpers.ParamArrayGetValue(InParms, INPARM_MEMBERID)
 
             ' "--" marks a value as absent, and the code falls back to CLIENT_ID or OPERATOR_ID.
-            workstationId = If(Helpers.ParamArrayGetValue(InParms, "TERMINAL_ID") = "--", Helpers.ParamArrayGetValue(InParms, "CLIENT_ID"), Helpers.ParamArrayGetValue(InParms, "TERMINAL_ID"))
-            operatorNumber = If(Helpers.ParamArrayGetValue(InParms, "OPERATOR_NUMBER") = "--", Helpers.ParamArrayGetValue(InParms, "OPERATOR_ID"), Helpers.ParamArrayGetValue(InParms, "OPERATOR_NUMBER"))
+            workstationId = If(Helpers.ParamArrayGetValue(InParms, INPARM_TERMINAL_ID) = PA_NO_VALUE, Helpers.ParamArrayGetValue(InParms, INPARM_CLIENT_ID), Helpers.ParamArrayGetValue(InParms, INPARM_TERMINAL_ID))
+            operatorNumber = If(Helpers.ParamArrayGetValue(InParms, INPARM_OPERATOR_NUMBER) = PA_NO_VALUE, Helpers.ParamArrayGetValue(InParms, INPARM_OPERATOR_ID), Helpers.ParamArrayGetValue(InParms, INPARM_OPERATOR_NUMBER))
 
-            requestedPaymentType = Helpers.ParamArrayGetValue(InParms, "PAYMENT_TYPE")
+            requestedPaymentType = Helpers.ParamArrayGetValue(InParms, INPARM_PAYMENT_TYPE)
 
-            Mode = Helpers.ParamArrayGetValue(InParms, "APP_ID")
-            clientID = Helpers.ParamArrayGetValue(InParms, "CLIENT_ID")
-            cinTransNo = Helpers.ParamArrayGetValue(InParms, "APPLICATION_TRANSACTION")
+            Mode = Helpers.ParamArrayGetValue(InParms, INPARM_APP_ID)
+            clientID = Helpers.ParamArrayGetValue(InParms, INPARM_CLIENT_ID)
+            cinTransNo = Helpers.ParamArrayGetValue(InParms, INPARM_APPLICATION_TRANSACTION)
 
-            voidPaymentTransNumber = Helpers.ParamArrayGetValue(InParms, "PAYMENT_TRANSNUMBER_VPM")
+            voidPaymentTransNumber = Helpers.ParamArrayGetValue(InParms, INPARM_PAYMENT_TRANSNUMBER_VPM)
             ' A fresh GUID gives every payment a transaction number that can later be stored and
             ' used to void it.
-            If String.IsNullOrEmpty(voidPaymentTransNumber) OrElse voidPaymentTransNumber = "--" Then
+            If String.IsNullOrEmpty(voidPaymentTransNumber) OrElse voidPaymentTransNumber = PA_NO_VALUE Then
                 voidPaymentTransNumber = Guid.NewGuid.ToString
             End If
-            memberBalanceTypeID = Helpers.ParamArrayGetValue(InParms, "MEMBER_BALANCETYPEID")
-            Dim languageIetfCode = Helpers.ParamArrayGetValue(InParms, "LANGIETFCODE")
+            memberBalanceTypeID = Helpers.ParamArrayGetValue(InParms, INPARM_BALTYPE)
+            Dim languageIetfCode = Helpers.ParamArrayGetValue(InParms, INPARM_LANGIETFCODE)
 
             LoyaltyRequest = New LoyaltyRequest
             With LoyaltyRequest
                 .AppID = Mode
                 .ClientId = clientID
-                If PointsAlreadyUsed = "--" Then PointsAlreadyUsed = "0"
+                If PointsAlreadyUsed = PA_NO_VALUE Then PointsAlreadyUsed = "0"
                 .RequestParams("PointsAlreadyUsed") = PointsAlreadyUsed
                 .RequestParams("TransNo") = cinTransNo
                 .RequestParams("CalrevelPaymentTransNumber") = voidPaymentTransNumber
@@ -219,12 +219,12 @@ Exit_Function:
                 ' positive values, which Trim removes. A refund or void of 12.5 is sent as
                 ' "-12.5".
                 Select Case requestType
-                    Case "PURCHASE"
-                        paymentType = "POINTSPAYMENT"
+                    Case REQTYP_PURCHASE
+                        paymentType = REQTYP_REDEEM
                         .RequestParams("Amount") = Trim(Str(Points))
-                    Case "REFUND", "VOID"
+                    Case REQTYP_REFUND, REQTYP_VOID
                         .RequestParams("Amount") = Trim(Str(Points * -1))
-                        paymentType = "POINTSPAYMENT"
+                        paymentType = REQTYP_REDEEM
                 End Select
 
                 ' triesRemaining counts the attempts made. Do...Loop While always makes at least
@@ -236,11 +236,11 @@ Exit_Function:
                     lpReturnValue = .Request(card.Type, paymentType)
                     If .ResponseParams IsNot Nothing Then
                         Dim Param As Param
-                        If .ResponseParams.TryGetItem("RESPONSECODE", Param) Then
+                        If .ResponseParams.TryGetItem(Constants.ResponseFields.ResponseCode, Param) Then
                             responseCode = CStr(Param.Value)
                         End If
                     End If
-                    retry = (lpReturnValue <> 0 OrElse responseCode = "-5006")
+                    retry = (lpReturnValue <> 0 OrElse responseCode = LOYALTYSYSTEMOFFLINE)
                     triesRemaining += 1
                 Loop While retry AndAlso triesRemaining < Config.MaxRetryAttempts
 
@@ -264,9 +264,9 @@ Exit_Function:
                 If .ResponseParams IsNot Nothing Then
                     For Each Param As Param In .ResponseParams
                         Select Case UCase(Param.Name)
-                            Case "RESPONSECODE"
+                            Case Constants.ResponseFields.ResponseCode
                                 responseCode = CStr(Param.Value)
-                            Case "RESPONSEDESC"
+                            Case Constants.ResponseFields.ResponseDescription
                                 responseDescription = CStr(Param.Value)
                             Case "MSGID"
                                 refNumber = CStr(Param.Value)
@@ -285,14 +285,14 @@ Exit_Function:
                 ' A call failure produces SM-5002, no payment history, and Process stays False.
                 ' Otherwise the service code collapses to "00" for 0 and "05" for anything else.
                 If lpReturnValue <> 0 Then
-                    responseCode = "SM-5002"
-                    responseDescription = "Error occured within Loyalty Processing component.. Details: " & responseDescription
-                    Helpers.AddErrorToArray(OutParms, responseCode, "SM-5002", responseDescription, Nothing)
+                    responseCode = ERR_3RDPARTY_CODE
+                    responseDescription = ERR_3RDPARTY_DESC & ". Details: " & responseDescription
+                    Helpers.AddErrorToArray(OutParms, responseCode, ERR_3RDPARTY_CODE, responseDescription, Nothing)
                 Else
                     If responseCode <> "0" Then
-                        responseCode = "05"
+                        responseCode = RET_DECLINED
                     Else
-                        responseCode = "00"
+                        responseCode = RET_ACCEPTED
                     End If
 
                     Call Helpers.AppendPaymentHistory(OutParms, requestType, card.Num, Amount, refNumber, MemberId, cinTransNo, operatorNumber, workstationId, responseCode, responseDescription)
@@ -314,28 +314,28 @@ Exit_Function:
                 ' (name, value). With UB = 4, columns 5-7 are added.
                 ReDim Preserve OutParms(1, UB + 3)
 
-                OutParms(0, UB + 1) = "RESPONSE_CODE"
+                OutParms(0, UB + 1) = OUTPARM_RESPONSE_CODE
                 OutParms(1, UB + 1) = responseCode
 
-                OutParms(0, UB + 2) = "RESPONSE_TEXT"
+                OutParms(0, UB + 2) = OUTPARM_RESPONSE_TEXT
                 OutParms(1, UB + 2) = responseDescription
 
-                OutParms(0, UB + 3) = "RETURN_PAYTRANSREF"
+                OutParms(0, UB + 3) = OUTPARM_PAYTRANSREF
                 OutParms(1, UB + 3) = refNumber
             Else
                 ' A fourth column is added only when the service returned a base description.
                 ReDim Preserve OutParms(1, UB + 4)
 
-                OutParms(0, UB + 1) = "RESPONSE_CODE"
+                OutParms(0, UB + 1) = OUTPARM_RESPONSE_CODE
                 OutParms(1, UB + 1) = responseCode
 
-                OutParms(0, UB + 2) = "RESPONSE_TEXT"
+                OutParms(0, UB + 2) = OUTPARM_RESPONSE_TEXT
                 OutParms(1, UB + 2) = responseDescription
 
-                OutParms(0, UB + 3) = "RETURN_PAYTRANSREF"
+                OutParms(0, UB + 3) = OUTPARM_PAYTRANSREF
                 OutParms(1, UB + 3) = refNumber
 
-                OutParms(0, UB + 4) = "RESPONSE_TEXT_BASE"
+                OutParms(0, UB + 4) = OUTPARM_RESPONSE_TEXT_BASE
                 OutParms(1, UB + 4) = responseDescriptionBase
             End If
 
@@ -357,15 +357,15 @@ Exit_Function:
 
             ' Runs after a call failure too, so PRINT_DATA and the signature are appended even
             ' when Process returns False.
-            Call Helpers.AddToOutputArray(OutParms, "PRINT_DATA", PrintData)
+            Call Helpers.AddToOutputArray(OutParms, OUTPARM_PRINT_DATA, PrintData)
 
-            Call Helpers.AddToOutputArray(OutParms, "CONNECTOR_SIGNATURE", ConnectorSignature)
+            Call Helpers.AddToOutputArray(OutParms, OUTPARM_CONNECTOR_SIGNATURE, ConnectorSignature)
 
             Exit Function
 
 ' Process keeps the False set at the start.
 HandleError:
-            Call Helpers.AddErrorToArray(OutParms, "SM-VBError", Err.Source, "ERROR Encountered in Loyalty Module PM Interface: " & Err.Description, Nothing)
+            Call Helpers.AddErrorToArray(OutParms, ERR_INTERNAL_ERROR_CODE, Err.Source, "ERROR Encountered in Loyalty Module PM Interface: " & Err.Description, Nothing)
 
         End Function
     End Class
