@@ -61,7 +61,7 @@ Public Class DataItems
     End Function
 
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        GetEnumerator = CType(mcolItems.GetEnumerator, System.Collections.IEnumerator)
+        GetEnumerator = mcolItems.GetEnumerator
     End Function
     Public Sub ClearAll()
         Call mcolItems.Clear()

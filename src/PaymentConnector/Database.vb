@@ -75,8 +75,7 @@ Namespace PaymentConnector
             sb.AppendLine("VALUES (")
             sb.Append(String.Join(", ", queryValues))
             sb.AppendLine(")")
-            Dim insertSql As String = sb.ToString
-            Return insertSql
+            Return sb.ToString
         End Function
     End Class
 End Namespace

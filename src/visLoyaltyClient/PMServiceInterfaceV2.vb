@@ -106,8 +106,7 @@ Exit_Function:
         ''' Converts an integer in hundredths to a Decimal, for example 1250 to 12.5.
         ''' </summary>
         Private Function CCurFromLng(ByVal nValue As Integer) As Decimal
-            Dim cTemp As New Decimal(nValue / 100)
-            Return cTemp
+            Return New Decimal(nValue / 100)
         End Function
 
         ''' <summary>
@@ -145,7 +144,7 @@ Exit_Function:
             Dim LoyaltyRequest As LoyaltyRequest
 
             Dim UB As Integer
-            Dim triesRemaining As Int32
+            Dim attempts As Int32
 
             Dim clientID As String
 
@@ -227,11 +226,11 @@ Exit_Function:
                         paymentType = REQTYP_REDEEM
                 End Select
 
-                ' triesRemaining counts the attempts made. Do...Loop While always makes at least
-                ' one call, and with MaxRetryAttempts = 3 it makes at most three. A retry happens
-                ' on a nonzero return value or on response code -5006.
+                ' Do...Loop While always makes at least one call, and with MaxRetryAttempts = 3 it
+                ' makes at most three. A retry happens on a nonzero return value or on response
+                ' code -5006.
                 Dim retry As Boolean = False
-                triesRemaining = 0
+                attempts = 0
                 Do
                     lpReturnValue = .Request(card.Type, paymentType)
                     If .ResponseParams IsNot Nothing Then
@@ -241,8 +240,8 @@ Exit_Function:
                         End If
                     End If
                     retry = (lpReturnValue <> 0 OrElse responseCode = LOYALTYSYSTEMOFFLINE)
-                    triesRemaining += 1
-                Loop While retry AndAlso triesRemaining < Config.MaxRetryAttempts
+                    attempts += 1
+                Loop While retry AndAlso attempts < Config.MaxRetryAttempts
 
                 'Store void info
                 If retry AndAlso Config.StoreFailedPointsPayments Then
